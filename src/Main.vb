@@ -1,6 +1,9 @@
 Imports Firefly, Firefly.TextEncoding, Firefly.Imaging, Firefly.Texting
 
 Public Module Main
+    Public Sub Main(ByVal argv As String())
+        Run(argv)
+    End Sub
     <STAThread()> _
     Public Sub Run(ByVal argv As String())
         Dim Char32s As Char32()
