@@ -96,9 +96,9 @@ Public Module Main
                                     CharWidth = Math.Min(CharWidth, PicBlockWidth)
 
                                     ' Drawing white on black makes brightness equal to glyph
-                                    ' coverage.
+                                    ' coverage. The padding is doubled to the block bitmap's scale.
                                     fg.Clear(Drawing.Color.Black)
-                                    fg.DrawString(CurrentChar.ToString, fc, Drawing.Brushes.White, CharPaddingX + DrawOffsetX, CharPaddingY + DrawOffsetY)
+                                    fg.DrawString(CurrentChar.ToString, fc, Drawing.Brushes.White, CharPaddingX * 2 + DrawOffsetX, CharPaddingY * 2 + DrawOffsetY)
                                     Dim BlockData As Integer(,) = fb.GetRectangle(0, 0, PicBlockWidth * 2, PicBlockHeight * 2)
                                     Dim ConvertedBlockData As Integer(,) = New Integer(PicBlockWidth - 1, PicBlockHeight - 1) {}
                                     For iy As Integer = 0 To PicBlockHeight - 1

@@ -79,15 +79,25 @@ Public Class JobTests
         IO.File.WriteAllText("chars.txt", "@@@@@")
         ' 70x70 pages hold 4 blocks; the strip right of x 64 is in no block.
         Main.Run({"Demo", "DejaVu Sans", "0", "24", "0", "0", "70", "70", "32", "32", "0", "0", "0", "0", "chars.txt"})
+        Dim Alpha = Function(b As Drawing.Bitmap, x0 As Integer, y0 As Integer, w As Integer, h As Integer) _
+            From x In Enumerable.Range(x0, w), y In Enumerable.Range(y0, h) Select CInt(b.GetPixel(x, y).A)
         Using Page1 As New Drawing.Bitmap("Demo-01.png"), Page2 As New Drawing.Bitmap("Demo-02.png")
-            Dim Alpha = Function(b As Drawing.Bitmap, x0 As Integer, y0 As Integer, w As Integer, h As Integer) _
-                From x In Enumerable.Range(x0, w), y In Enumerable.Range(y0, h) Select CInt(b.GetPixel(x, y).A)
             Assert.Contains(Alpha(Page1, 0, 0, 32, 32), Function(a) a > 0)
             Assert.Contains(Alpha(Page1, 0, 0, 32, 32), Function(a) a = 0)
             Assert.All(Alpha(Page1, 64, 0, 6, 70), Sub(a) Assert.Equal(0, a))
             ' The last page holds only the fifth character.
             Assert.Contains(Alpha(Page2, 0, 0, 32, 32), Function(a) a > 0)
             Assert.All(Alpha(Page2, 32, 0, 38, 70), Sub(a) Assert.Equal(0, a))
+        End Using
+
+        ' A 64 block and size 16 give a padding of 24: the glyph starts right of and below the
+        ' recorded X and Y, not at half the padding.
+        Main.Run({"Demo", "DejaVu Sans", "0", "16", "0", "0", "64", "64", "64", "64", "0", "0", "0", "0", "chars.txt"})
+        Dim Entry As FXYEntry = ReadTable()(0)
+        Using Page1 As New Drawing.Bitmap("Demo-01.png")
+            Assert.Contains(Alpha(Page1, 0, 0, 64, 64), Function(a) a > 0)
+            Assert.All(Alpha(Page1, 0, 0, Entry.X, 64), Sub(a) Assert.Equal(0, a))
+            Assert.All(Alpha(Page1, 0, 0, 64, Entry.Y), Sub(a) Assert.Equal(0, a))
         End Using
     End Sub
 
