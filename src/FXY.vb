@@ -19,13 +19,12 @@ Public Class FXY
     End Sub
     Public Sub New(ByVal sp As ZeroPositionStreamPasser)
         Entries = New List(Of FXYEntry)
-        Dim cnt As Long
         Dim s As StreamEx = sp.GetStream
         If s.ReadSimpleString(4) <> Identifier Then Throw New IO.InvalidDataException
         If s.ReadInt32 <> Version Then Throw New NotSupportedException
         ' Trailing bytes too short for a whole 14-byte record are ignored, so a truncated file
         ' still loads.
-        cnt = (s.Length - s.Position) \ 14
+        Dim cnt As Long = (s.Length - s.Position) \ 14
         For i As Long = 0 To cnt - 1
             Dim Entry As New FXYEntry
             With Entry
@@ -45,13 +44,10 @@ Public Class FXY
     ''' Entries are written in list order, with no sorting or duplicate check here.
     ''' </summary>
     Public Sub Write(ByVal sp As ZeroLengthStreamPasser)
-        Dim cnt As Integer
         Dim s As StreamEx = sp.GetStream
         s.WriteSimpleString(Identifier, 4)
         s.WriteInt32(Version)
-        cnt = Entries.Count
-        For i As Integer = 0 To cnt - 1
-            Dim Entry As FXYEntry = Entries.Item(i)
+        For Each Entry As FXYEntry In Entries
             With Entry
                 s.WriteUInt16(.CharCode)
                 s.WriteUInt16(.PaaFileNumber)
@@ -61,6 +57,6 @@ Public Class FXY
                 s.WriteUInt16(.Height)
                 s.WriteUInt16(.KerningWidth)
             End With
-        Next i
+        Next
     End Sub
 End Class
